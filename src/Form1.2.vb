@@ -77,8 +77,7 @@ Module Program
     <STAThread>
     Friend Sub Main(args As String())
         ' These settings take effect only when made before the first window is created, so they
-        ' come before Application.Run.
-        Application.SetHighDpiMode(HighDpiMode.SystemAware)
+        ' come before Application.Run. The DPI mode (SystemAware) is set in App.config.
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
         Application.Run(New Form1())
