@@ -1158,7 +1158,11 @@ Public Class Form1
         chkMic.Checked = _settings.UseMic
         chkPlayback.Checked = _settings.UsePlayback
 
+        ' The refresh that the host change raises would end after the status below and replace it,
+        ' so it is held back here and the refresh below runs in its place.
+        _isLoadingAudioDevices = True
         PopulateHostChoices(_settings.Host)
+        _isLoadingAudioDevices = False
         txtOutput.Text = BuildInitialOutputPath()
         Await RefreshAudioDevicesAsync()
         Await ApplyAudioModeAsync()
