@@ -79,10 +79,11 @@ Public Class FfmpegService
                 Return Nothing
             End If
 
-            Dim ffmpegEncodeArgs = $"{QuotePath(_ffmpegPath)} -hide_banner -y -f s16le -ar 48000 -ac 2 -i pipe:0 -map 0:a:0 -f mp3 -c:a libmp3lame -b:a 192k -write_xing 0 {QuotePath(outputPath)}"
+            Dim ffmpegEncodeArgs = $"{QuotePath(_ffmpegPath)} -hide_banner -y -f s16le -ar 48000 -ac 2 -i pipe:0 -map 0:a:0 -f mp3 -c:a libmp3lame -b:a 192k -write_xing 0 -flush_packets 1 {QuotePath(outputPath)}"
             ' The whole pipeline is wrapped in one extra pair of quotes because cmd /c strips the
             ' outer quotes. This keeps the quoted tool and output paths intact. 2>nul discards the
-            ' helper's stderr so that only PCM flows through the pipe.
+            ' helper's stderr so that only PCM flows through the pipe. Stop kills the pipeline, so
+            ' -flush_packets 1 makes ffmpeg write each packet at once rather than lose its buffer.
             Dim shellCommand = $"""{QuotePath(_wasapiCapturePath)} --sample-rate 48000 --channels 2 --bit-depth 16 2>nul | {ffmpegEncodeArgs}"""
 
             ' The command runs through ComSpec so that cmd performs the pipe. Stopping it uses
