@@ -1142,8 +1142,8 @@ Public Class Form1
     ''' <summary>
     ''' Order matters: capabilities before host choice, host before the device refresh, devices
     ''' before the audio mode, and branding last. Setting the checkboxes and host raises change
-    ''' events that refresh early, and the guard flags make a duplicate call return while one is
-    ''' running.
+    ''' events; the guard flags are held while they are restored, so those events return at once
+    ''' and the refresh and audio mode below run once, in order, before the status is set.
     ''' </summary>
     Private Async Function InitializeAsync() As Task
         _settings = AppSettingsStore.Load(_settingsPath)
@@ -1155,14 +1155,14 @@ Public Class Form1
         cmbFps.SelectedItem = PickListValue(cmbFps, _settings.Fps, "30")
         cmbCrf.SelectedItem = PickListValue(cmbCrf, _settings.Crf, "23")
         chkCursor.Checked = _settings.UseCursor
+        _isLoadingAudioDevices = True
+        _isApplyingAudioMode = True
         chkMic.Checked = _settings.UseMic
         chkPlayback.Checked = _settings.UsePlayback
 
-        ' The refresh that the host change raises would end after the status below and replace it,
-        ' so it is held back here and the refresh below runs in its place.
-        _isLoadingAudioDevices = True
         PopulateHostChoices(_settings.Host)
         _isLoadingAudioDevices = False
+        _isApplyingAudioMode = False
         txtOutput.Text = BuildInitialOutputPath()
         Await RefreshAudioDevicesAsync()
         Await ApplyAudioModeAsync()
