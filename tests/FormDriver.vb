@@ -27,7 +27,8 @@ Public NotInheritable Class FormDriver
         Dim ready As New ManualResetEventSlim()
         Dim ui As New Thread(Sub()
                                  invoker = New Control()
-                                 invoker.Handle.ToString()
+                                 ' Reading Handle creates the window that Invoke posts to.
+                                 Dim handle = invoker.Handle
                                  ready.Set()
                                  Application.Run()
                              End Sub) With {.IsBackground = True}
