@@ -3,7 +3,7 @@
  * the X root window and post WM_HOTKEY to the registering window (through the ClientMessage that
  * Mono's X11 driver turns into a window message); DestroyIcon frees the image that Mono's
  * Bitmap.GetHicon hands out (a libgdiplus image).
- * Built beside the exe as user32.dll: gcc -shared -fPIC -o user32.dll user32.c -lX11 -lpthread */
+ * Built beside the exe as user32.dll: gcc -shared -fPIC -o user32.dll user32.c -lX11 -lpthread -ldl */
 #include <X11/Xlib.h>
 #include <X11/XKBlib.h>
 #include <X11/keysym.h>
