@@ -1083,12 +1083,11 @@ Public Class Form1
         UpdatePauseResumeButtonIcon()
         cmbHost.Enabled = Not busy
         btnRefresh.Enabled = Not busy
-        ' Reads chkMic.Enabled before chkMic is updated below, so it sees the previous update's
-        ' value or ApplyAudioModeAsync's. The microphone is unavailable when the WASAPI host and
-        ' playback are both selected, matching ApplyAudioModeAsync.
-        cmbRec.Enabled = Not busy AndAlso chkMic.Enabled
         cmbPlay.Enabled = Not busy
         chkMic.Enabled = Not busy AndAlso (SelectedHost() <> "Windows WASAPI" OrElse Not chkPlayback.Checked)
+        ' Reads chkMic.Enabled as just updated above. The microphone is unavailable when the
+        ' WASAPI host and playback are both selected, matching ApplyAudioModeAsync.
+        cmbRec.Enabled = Not busy AndAlso chkMic.Enabled
         chkPlayback.Enabled = Not busy
         cmbFps.Enabled = Not busy
         cmbCrf.Enabled = Not busy

@@ -53,6 +53,7 @@ Public Class Form1Tests
             Assert.Equal("video,audio", FormDriver.StreamTypes(finalPath))
             Assert.Equal({finalPath}, Directory.GetFiles(_outputDir))
             Assert.Equal(100, FormDriver.OnUi(Function() driver.Ctl(Of ProgressBar)("prgMerge").Value))
+            Assert.True(FormDriver.OnUi(Function() driver.Ctl(Of ComboBox)("cmbRec").Enabled))
         End Using
     End Sub
 
