@@ -41,6 +41,17 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
+    Public Sub BrowsePutsTheFileChosenInTheSaveDialogIntoTheOutputBox()
+        Using driver As New FormDriver(MicSettings())
+            ' BeginInvoke, as the dialog is modal and the click returns only once it closes.
+            driver.Form.BeginInvoke(New Action(Sub() driver.Ctl(Of Button)("btnBrowse").PerformClick()))
+            Process.Start("xdotool", "search --sync --name ""^Select output video file$"" windowfocus --sync type chosen.mp4").WaitForExit()
+            Process.Start("xdotool", "key Return").WaitForExit()
+            driver.WaitFor(Function() driver.Ctl(Of TextBox)("txtOutput").Text = Path.Combine(_outputDir, "chosen.mp4"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub StartThenStopMergesVideoAndSoundIntoTheFinalFile()
         Using driver As New FormDriver(MicSettings())
             driver.Click("btnStart")
