@@ -710,6 +710,7 @@ Public Class Form1
         _session.MergeProcess = StartManagedProcess(spec)
 
         If _session.MergeProcess Is Nothing Then
+            FinalizeRecordingDone()
             SetStatus("Failed to start merge process")
             AppendLogLine("Failed to start merge process.")
         End If

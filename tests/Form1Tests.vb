@@ -65,6 +65,21 @@ Public Class Form1Tests
             Assert.Equal({finalPath}, Directory.GetFiles(_outputDir))
             Assert.Equal(100, FormDriver.OnUi(Function() driver.Ctl(Of ProgressBar)("prgMerge").Value))
             Assert.True(FormDriver.OnUi(Function() driver.Ctl(Of ComboBox)("cmbRec").Enabled))
+
+            ' A merge that cannot be launched ends the session with the raw files kept.
+            Dim ffmpegPath = Path.Combine(AppContext.BaseDirectory, "core", "ffmpeg.exe")
+            driver.Click("btnStart")
+            driver.WaitForStatus("Recording video/mp3...")
+            Thread.Sleep(2000)
+            File.Move(ffmpegPath, ffmpegPath & ".away")
+            Try
+                driver.Click("btnStop")
+                driver.WaitFor(Function() driver.Ctl(Of Button)("btnStart").Enabled)
+            Finally
+                File.Move(ffmpegPath & ".away", ffmpegPath)
+            End Try
+            Assert.Equal("Failed to start merge process", driver.Status)
+            Assert.Equal(3, Directory.GetFiles(_outputDir).Length)
         End Using
     End Sub
 
