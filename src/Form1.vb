@@ -702,6 +702,8 @@ Public Class Form1
         End If
 
         Dim spec As ProcessLaunchSpec = _ffmpegService.BuildMergeLaunchSpec(_session.Paths.RawVideoPath, _session.Paths.RawAudioPath, _session.Paths.MergeTempPath)
+        ' The capture output also holds time= lines, so the progress parsing must not see it.
+        ClearLogBuffer()
         AppendLogLine("")
         AppendLogLine("Merging MP4 + MP3...")
         AppendLogLine(spec.DisplayCommand)
