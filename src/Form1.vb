@@ -110,9 +110,9 @@ Public Class Form1
     End Sub
 
     Protected Overrides Sub WndProc(ByRef m As Message)
-        ' &H312 is WM_HOTKEY, whose WParam carries the registered id. Every message, hotkey or
-        ' not, still reaches the base WndProc.
-        If m.Msg = &H312 Then
+        ' A WM_HOTKEY message carries the registered id in WParam. Every message, hotkey or not,
+        ' still reaches the base WndProc.
+        If m.Msg = NativeHotkey.WM_HOTKEY Then
             Dim hotkeyId As Integer = m.WParam.ToInt32()
             If hotkeyId = HotkeyIdStartStop Then
                 Me.ToggleStartStop()
