@@ -297,7 +297,7 @@ Public Class FfmpegService
         End If
 
         Dim seconds = TimeSpan.FromHours(Integer.Parse(durationMatch.Groups(1).Value)).TotalSeconds
-        seconds += TimeSpan.FromMinutes(CLng(Integer.Parse(durationMatch.Groups(2).Value))).TotalSeconds
+        seconds += TimeSpan.FromMinutes(Integer.Parse(durationMatch.Groups(2).Value)).TotalSeconds
         seconds += Integer.Parse(durationMatch.Groups(3).Value)
         If durationMatch.Groups(4).Success Then
             seconds += Double.Parse($"0.{durationMatch.Groups(4).Value}", CultureInfo.InvariantCulture)
